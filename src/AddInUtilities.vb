@@ -359,11 +359,11 @@ Public Class AddInUtilities
     Public Function loadProjectData() As Boolean Implements IAddInUtilities.loadProjectData
         Dim projects As WMMain.wm_Projects = New WMMain.wm_Projects
         Dim app As Microsoft.Office.Interop.Excel.Application = Globals.ThisAddIn.Application
-        Dim wb As Microsoft.Office.Tools.Excel.Workbook = app.ActiveWorkbook
-        Dim ws As Microsoft.Office.Tools.Excel.Worksheet = app.ActiveSheet
+        Dim wb As Microsoft.Office.Interop.Excel.Workbook = app.ActiveWorkbook
+        Dim ws As Microsoft.Office.Interop.Excel.Worksheet = app.ActiveSheet
         Dim start_file_name As String = String.Empty
         ' An empty start file name is passed on to the project load.
-        projects.showProjectLoad(start_file_name)
+        Return projects.showProjectLoad(start_file_name)
 
     End Function
 

@@ -70,7 +70,7 @@ Public Class Ribbon2
     ''' Zur Laufzeit pruefen, ob Farbenverwaltung in WM Mappe aktiv, dann "nicht farben"-Dialog deaktivieren
     ''' </summary>
     ''' <remarks>Farben setzen greift ungefragt in die Farben einer Arbeitsmappe ein -> unmoeglich Farben zu drucken -> deaktivieren</remarks>
-    Public Function ExcelTabPrintEnabled() As Boolean
+    Public Function ExcelTabPrintEnabled(ByVal control As IRibbonControl) As Boolean
         Return Not p_isWM
     End Function
 
@@ -1207,7 +1207,7 @@ Public Class Ribbon2
             Dim wbCheck As Excel.Workbook = Globals.ThisAddIn.Application.Workbooks(WM_ADDIN_XLAM)
         Catch ex As Exception
             Try
-                Dim wbCheck As Excel.Workbook = Globals.ThisAddIn.Application.Workbooks(WM_ADDIN_XLAM)
+                Dim wbCheck As Excel.Workbook = Globals.ThisAddIn.Application.Workbooks(WM_ADDIN)
             Catch ex2 As Exception
 
                 Try

@@ -251,7 +251,7 @@ Public NotInheritable Class ThisAddIn
     Private Function IsOfficex64() As Boolean
         Dim _IsOfficex64 As Boolean = False
 
-        Dim sProductCode As String = _Application.ProductCode
+        Dim sProductCode As String = Application.ProductCode
         ' Determine if 64 bit excel (Microsoft.Office.Interop.Excel.Application.ProductCode Property)
         If String.Equals("1", sProductCode.Substring(20, 1), StringComparison.InvariantCulture) Then
             _IsOfficex64 = True
