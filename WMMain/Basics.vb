@@ -20,7 +20,13 @@ Public NotInheritable Class Basics
         End If
         Dim psi As New ProcessStartInfo(file, arguments) With {.UseShellExecute = True}
         If workingDirectory <> "" Then psi.WorkingDirectory = workingDirectory
-        Dim proc = Process.Start(psi)
+        Dim proc As Process
+        Try
+            proc = Process.Start(psi)
+        Catch ex As ComponentModel.Win32Exception When Path.DirectorySeparatorChar = "/"c AndAlso (System.IO.File.Exists(file) OrElse Directory.Exists(file) OrElse file.Contains("://"))
+            ' Mono on Linux does not hand documents, folders and URLs to the desktop's handler itself
+            proc = Process.Start(New ProcessStartInfo("xdg-open", """" & file & """" & If(arguments <> "", " " & arguments, "")) With {.UseShellExecute = False})
+        End Try
         If proc IsNot Nothing Then proc.Dispose()
     End Sub
 End Class

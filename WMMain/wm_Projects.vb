@@ -14,29 +14,34 @@ Public Class wm_Projects
         End Get
     End Property
 
-    ''' <summary>Reads settings and the project list once, until reset().</summary>
-    Private Sub load()
-        If loaded Then Return
-        folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "AlveNo Projekte")
-        active = ""
+    Private Shared Function readSettings() As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         If File.Exists(SettingsFile) Then
             For Each ln In File.ReadAllLines(SettingsFile)
                 Dim i = ln.IndexOf("="c)
-                If i < 0 Then Continue For
-                Dim v = ln.Substring(i + 1).Trim()
-                Select Case ln.Substring(0, i).Trim().ToLowerInvariant()
-                    Case "projectsfolder" : If v <> "" Then folder = v
-                    Case "activeproject" : active = v
-                End Select
+                If i > 0 Then d(ln.Substring(0, i).Trim()) = ln.Substring(i + 1).Trim()
             Next
         End If
-        projects = getProjectArray(folder)
-        loaded = True
+        Return d
+    End Function
+
+    ''' <summary>Changes one key of the settings file, keeping the others.</summary>
+    Private Shared Sub saveSetting(key As String, value As String)
+        Dim d = readSettings()
+        d(key) = value
+        Directory.CreateDirectory(Path.GetDirectoryName(SettingsFile))
+        File.WriteAllLines(SettingsFile, d.Select(Function(kv) kv.Key & "=" & kv.Value))
     End Sub
 
-    Private Sub saveSettings()
-        Directory.CreateDirectory(Path.GetDirectoryName(SettingsFile))
-        File.WriteAllLines(SettingsFile, {"ProjectsFolder=" & folder, "ActiveProject=" & active})
+    ''' <summary>Reads settings and the project list once, until reset().</summary>
+    Private Sub load()
+        If loaded Then Return
+        Dim s = readSettings()
+        folder = If(s.ContainsKey("ProjectsFolder") AndAlso s("ProjectsFolder") <> "", s("ProjectsFolder"),
+                    Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "AlveNo Projekte"))
+        active = If(s.ContainsKey("ActiveProject"), s("ActiveProject"), "")
+        projects = getProjectArray(folder)
+        loaded = True
     End Sub
 
     ''' <summary>The sorted names of the project folders in projectsFolder (Nothing: the projects folder) matching pattern (Nothing: all).</summary>
@@ -68,7 +73,7 @@ Public Class wm_Projects
         Set(value As String)
             load()
             active = If(value, "")
-            If persist Then saveSettings()
+            If persist Then saveSetting("ActiveProject", active)
         End Set
     End Property
 
@@ -122,9 +127,7 @@ Public Class wm_Projects
                           Dim f = txt.Text.Trim()
                           If f = "" Then Return "Bitte geben Sie einen Projektordner an."
                           If Not Directory.Exists(f) Then Return "Der Ordner '" & f & "' existiert nicht."
-                          load()
-                          folder = Path.GetFullPath(f)
-                          saveSettings()
+                          saveSetting("ProjectsFolder", Path.GetFullPath(f))
                           reset()
                           Return Nothing
                       End Function

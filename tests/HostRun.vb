@@ -9,6 +9,8 @@ Public Class HostRun
     Public Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "xlhost-" & Guid.NewGuid().ToString("N"))
     Public Property Server As String = ""
+    ''' <summary>The folder the host and the add-in are started from: the installation.</summary>
+    Public Property AppDir As String = BinDir
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Home, "bin"))
@@ -38,7 +40,7 @@ Public Class HostRun
     End Function
 
     Public Function Run(ByVal commands As String, Optional ByVal args As String = "") As String
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "ExcelHost.exe") & """ " & args) With {
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDir, "ExcelHost.exe") & """ " & args) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = Home}
         psi.EnvironmentVariables("HOME") = Home
         psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Home, ".config")

@@ -234,7 +234,7 @@ Namespace ExcelHost
                 If Not f.Visible OrElse Not f.Modal OrElse Not seen.Add(f) Then Continue For
                 Dim msg = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 If msg IsNot Nothing Then
-                    Console.WriteLine("MsgBox [{0}] {1}", f.Text, msg.GetValue(f))
+                    Console.WriteLine("MsgBox [{0}] {1}", f.Text, CStr(msg.GetValue(f)).Replace(vbCr, ""))
                 Else
                     Console.WriteLine("Dialog [{0}]", f.Text)
                     Describe(f)
@@ -250,7 +250,8 @@ Namespace ExcelHost
                 End If
                 Dim button = AllControls(f).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = parts(0))
                 Console.WriteLine("  answered {0}", parts(0))
-                If button Is Nothing Then f.Close() Else button.PerformClick()
+                ' Posted, so that a message box the click shows gets answered too.
+                If button Is Nothing Then f.Close() Else f.BeginInvoke(New MethodInvoker(AddressOf button.PerformClick))
             Next
         End Sub
 
