@@ -130,11 +130,7 @@ Public Class AddInTests
     Public Sub J22_PdfJoinShowsOnlyWithThePdfComponent()
         Assert.Contains("button Prj_PDFJoin label=""PDF zusammenführen"" visible=False", host.Run("ribbon"))
         ' An installation of its own with the PDF component: a class with its ProgId in an assembly beside the program.
-        host.AppDir = Path.Combine(host.Home, "app")
-        Directory.CreateDirectory(host.AppDir)
-        For Each f In Directory.GetFiles(HostRun.BinDir)
-            File.Copy(f, Path.Combine(host.AppDir, Path.GetFileName(f)))
-        Next
+        host.OwnInstallation()
         Dim ab = AppDomain.CurrentDomain.DefineDynamicAssembly(New Reflection.AssemblyName("FakePdf"), Reflection.Emit.AssemblyBuilderAccess.Save, host.AppDir)
         Dim tb = ab.DefineDynamicModule("FakePdf", "FakePdf.dll").DefineType("FakePdf.JobQueue", Reflection.TypeAttributes.Public)
         tb.SetCustomAttribute(New Reflection.Emit.CustomAttributeBuilder(GetType(Runtime.InteropServices.ProgIdAttribute).GetConstructor({GetType(String)}), {"PDFCreator.JobQueue"}))

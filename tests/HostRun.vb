@@ -25,6 +25,35 @@ Public Class HostRun
         Process.Start("chmod", "+x '" & file & "'").WaitForExit()
     End Sub
 
+    ''' <summary>An installation of its own: a copy of the built program that a test may change.</summary>
+    Public Sub OwnInstallation()
+        AppDir = Path.Combine(Home, "app")
+        Directory.CreateDirectory(AppDir)
+        For Each f In Directory.GetFiles(BinDir)
+            System.IO.File.Copy(f, Path.Combine(AppDir, Path.GetFileName(f)))
+        Next
+    End Sub
+
+    ''' <summary>Starts the update and licence server stand-in on a free loopback port; Server then points at it.</summary>
+    Public Function StartServer(ByVal newest As String) As Process
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim psi As New ProcessStartInfo("mono", String.Format("""{0}"" {1} {2} http://127.0.0.1:{1}/download", Path.Combine(BinDir, "WMServers.exe"), port, newest)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim p = Process.Start(psi)
+        p.StandardOutput.ReadLine()
+        Server = "http://127.0.0.1:" & port & "/"
+        Return p
+    End Function
+
+    ''' <summary>Stops the server stand-in and returns what it printed.</summary>
+    Public Shared Function StopServer(ByVal p As Process) As String
+        p.Kill()
+        Return p.StandardOutput.ReadToEnd()
+    End Function
+
     Public ReadOnly Property Started As String
         Get
             Dim log = Path.Combine(Home, "started.log")

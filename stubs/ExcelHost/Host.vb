@@ -228,7 +228,8 @@ Namespace ExcelHost
             End If
         End Sub
 
-        ''' <summary>Prints each new modal dialog and answers it with the next queued answer: a button's text, then name=value for its fields.</summary>
+        ''' <summary>Prints each modal dialog and answers it with the next queued answer: a button's text, then name=value for its
+        ''' fields. A dialog that stays open after the click is answered again.</summary>
         Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
             For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                 If Not f.Visible OrElse Not f.Modal OrElse Not seen.Add(f) Then Continue For
@@ -251,7 +252,11 @@ Namespace ExcelHost
                 Dim button = AllControls(f).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = parts(0))
                 Console.WriteLine("  answered {0}", parts(0))
                 ' Posted, so that a message box the click shows gets answered too.
-                If button Is Nothing Then f.Close() Else f.BeginInvoke(New MethodInvoker(AddressOf button.PerformClick))
+                If button Is Nothing Then f.Close()
+                f.BeginInvoke(New MethodInvoker(Sub()
+                                                    If button IsNot Nothing Then button.PerformClick()
+                                                    seen.Remove(f)
+                                                End Sub))
             Next
         End Sub
 
