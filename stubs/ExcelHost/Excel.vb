@@ -30,6 +30,16 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
+    Friend Module Lookup
+        ''' <summary>By 1-based index or by name, ignoring case; throws as Excel does when nothing fits.</summary>
+        Friend Function Find(Of T As Class)(ByVal list As List(Of T), ByVal index As Object, ByVal name As Func(Of T, String)) As T
+            Dim found As T = If(TypeOf index Is Integer, list.ElementAtOrDefault(CInt(index) - 1),
+                                list.FirstOrDefault(Function(x) String.Equals(name(x), CStr(index), StringComparison.OrdinalIgnoreCase)))
+            If found Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
+            Return found
+        End Function
+    End Module
+
     Public Class Application
         Public Event WorkbookActivate(ByVal Wb As Workbook)
         Public Event WorkbookBeforeClose(ByVal Wb As Workbook, ByRef Cancel As Boolean)
@@ -141,14 +151,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>By name or 1-based index; throws as Excel does when no open workbook fits.</summary>
         Default Public ReadOnly Property Item(ByVal Index As Object) As Workbook
             Get
-                Dim wb As Workbook
-                If TypeOf Index Is Integer Then
-                    wb = List.ElementAtOrDefault(CInt(Index) - 1)
-                Else
-                    wb = List.FirstOrDefault(Function(w) String.Equals(w.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                End If
-                If wb Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
-                Return wb
+                Return Find(List, Index, Function(w) w.Name)
             End Get
         End Property
 
@@ -260,14 +263,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(ByVal Index As Object) As Worksheet
             Get
-                Dim ws As Worksheet
-                If TypeOf Index Is Integer Then
-                    ws = List.ElementAtOrDefault(CInt(Index) - 1)
-                Else
-                    ws = List.FirstOrDefault(Function(w) String.Equals(w.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                End If
-                If ws Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
-                Return ws
+                Return Find(List, Index, Function(w) w.Name)
             End Get
         End Property
 
@@ -438,9 +434,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(ByVal Index As Object) As Name
             Get
-                Dim n = List.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                If n Is Nothing Then Throw New COMException("Name nicht gefunden", -2147352565)
-                Return n
+                Return Find(List, Index, Function(x) x.Name)
             End Get
         End Property
 
