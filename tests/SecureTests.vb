@@ -17,7 +17,8 @@ Public Class SecureTests
 
     <Fact>
     Public Sub J20_CurrentVersionChecksAgainWithoutTheKeptAnswer()
-        Dim server = host.StartServer("1.0.0")
+        ' 1.0 is 1.0.0 by version parts.
+        Dim server = host.StartServer("1.0")
         Dim out = host.Run("ribbon" & vbLf & "click Ext_VcheckBtn")
         host.Run("")
         Dim log = HostRun.StopServer(server)

@@ -30,16 +30,6 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
-    Friend Module Lookup
-        ''' <summary>By 1-based index or by name, ignoring case; throws as Excel does when nothing fits.</summary>
-        Friend Function Find(Of T As Class)(ByVal list As List(Of T), ByVal index As Object, ByVal name As Func(Of T, String)) As T
-            Dim found As T = If(TypeOf index Is Integer, list.ElementAtOrDefault(CInt(index) - 1),
-                                list.FirstOrDefault(Function(x) String.Equals(name(x), CStr(index), StringComparison.OrdinalIgnoreCase)))
-            If found Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
-            Return found
-        End Function
-    End Module
-
     Public Class Application
         Public Event WorkbookActivate(ByVal Wb As Workbook)
         Public Event WorkbookBeforeClose(ByVal Wb As Workbook, ByRef Cancel As Boolean)
@@ -140,26 +130,12 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbooks
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Workbook)
+        Inherits NamedCollection(Of Workbook)
         Private ReadOnly app As Application
 
         Friend Sub New(ByVal app As Application)
             Me.app = app
         End Sub
-
-        ''' <summary>By name or 1-based index; throws as Excel does when no open workbook fits.</summary>
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Workbook
-            Get
-                Return Find(List, Index, Function(w) w.Name)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
 
         Public Function Open(ByVal Filename As String) As Workbook
             Dim full As String = IO.Path.GetFullPath(Filename)
@@ -173,9 +149,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return wb
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class Workbook
@@ -258,24 +231,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Sheets
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Worksheet)
-
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Worksheet
-            Get
-                Return Find(List, Index, Function(w) w.Name)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
-        End Function
+        Inherits NamedCollection(Of Worksheet)
     End Class
 
     Public Class Worksheet
@@ -429,12 +385,21 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Names
-        Implements IEnumerable
-        Friend ReadOnly List As New List(Of Name)
+        Inherits NamedCollection(Of Name)
+    End Class
 
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Name
+    ''' <summary>A collection of the object model: by 1-based index or by name, ignoring case, and For Each over a snapshot.</summary>
+    Public Class NamedCollection(Of T As Class)
+        Implements IEnumerable
+        Friend ReadOnly List As New List(Of T)
+
+        ''' <summary>Throws as Excel does when nothing fits.</summary>
+        Default Public ReadOnly Property Item(ByVal Index As Object) As T
             Get
-                Return Find(List, Index, Function(x) x.Name)
+                Dim found As T = If(TypeOf Index Is Integer, List.ElementAtOrDefault(CInt(Index) - 1),
+                                    List.FirstOrDefault(Function(x) String.Equals(CStr(CObj(x).Name), CStr(Index), StringComparison.OrdinalIgnoreCase)))
+                If found Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
+                Return found
             End Get
         End Property
 
@@ -445,7 +410,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.GetEnumerator()
+            Return List.ToList().GetEnumerator()
         End Function
     End Class
 
