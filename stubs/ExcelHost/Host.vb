@@ -242,13 +242,15 @@ Namespace ExcelHost
                 End If
                 Dim answer As String = If(answers.Count > 0, answers.Dequeue(), If(msg IsNot Nothing, "OK", "Abbrechen"))
                 Dim parts = answer.Split({" "c}, 2)
-                If parts.Length > 1 Then
-                    For Each field In parts(1).Split(";"c)
-                        Dim kv = field.Split({"="c}, 2)
+                For Each field In If(parts.Length > 1, parts(1).Split(";"c), {})
+                    Dim kv = field.Split({"="c}, 2)
+                    Try
                         Dim c = f.Controls.Find(kv(0).Trim(), True).First()
                         If TypeOf c Is ListBox Then CType(c, ListBox).SelectedIndex = CInt(kv(1)) Else c.Text = kv(1)
-                    Next
-                End If
+                    Catch ex As Exception
+                        Console.WriteLine("  cannot set {0}: {1}", field, ex.Message)
+                    End Try
+                Next
                 Dim button = AllControls(f).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = parts(0))
                 Console.WriteLine("  answered {0}", parts(0))
                 ' Posted, so that a message box the click shows gets answered too.
