@@ -58,9 +58,8 @@ Namespace ExcelHost
         ''' <summary>ExcelHost.exe [--version 16.0] [--minimized]: loads ExcelAddIn1.dll from this folder.</summary>
         <STAThread>
         Public Sub Main(ByVal args As String())
-            Console.Out.Flush()
-            Dim stdout As New IO.StreamWriter(Console.OpenStandardOutput()) With {.AutoFlush = True}
-            Console.SetOut(stdout)
+            ' UTF-8 whatever the locale, flushed at once for the reader on the other end of the pipe.
+            Console.SetOut(New IO.StreamWriter(Console.OpenStandardOutput()) With {.AutoFlush = True})
             For i As Integer = 0 To args.Length - 1
                 If args(i) = "--version" Then App.Version = args(i + 1)
                 If args(i) = "--minimized" Then App.CommandBars("Ribbon").Height = 0
