@@ -70,7 +70,8 @@ Public Class HostRun
 
     Public Function Run(ByVal commands As String, Optional ByVal args As String = "") As String
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(AppDir, "ExcelHost.exe") & """ " & args) With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = Home}
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = Home,
+            .StandardOutputEncoding = Text.Encoding.UTF8, .StandardErrorEncoding = Text.Encoding.UTF8}
         psi.EnvironmentVariables("HOME") = Home
         psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Home, ".config")
         psi.EnvironmentVariables("PATH") = Path.Combine(Home, "bin") & ":" & Environment.GetEnvironmentVariable("PATH")
