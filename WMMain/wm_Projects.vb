@@ -88,9 +88,12 @@ Public Class wm_Projects
         Return Path.Combine(folder, If(name, active))
     End Function
 
-    Private Function hasActiveProject() As Boolean
+    ''' <summary>True when a project is active and its folder exists; otherwise says so under the dialog's title.</summary>
+    Private Function hasActiveProject(title As String) As Boolean
         load()
-        Return active <> "" AndAlso Directory.Exists(projectDirectory())
+        If active <> "" AndAlso Directory.Exists(projectDirectory()) Then Return True
+        MsgBox("Es ist kein Projekt aktiv." & vbCrLf & "Bitte wählen oder erstellen Sie zuerst ein Projekt.", MsgBoxStyle.Exclamation, title)
+        Return False
     End Function
 
     ''' <summary>Asks for a new project's name; OK creates its folder and makes it active.</summary>
@@ -137,10 +140,7 @@ Public Class wm_Projects
 
     ''' <summary>Lists the active project's data sets (files in its folder and below); OK puts the chosen one's path into PID.</summary>
     Public Function showProjectLoad(ByRef PID As String) As Boolean
-        If Not hasActiveProject() Then
-            MsgBox("Es ist kein Projekt aktiv." & vbCrLf & "Bitte wählen oder erstellen Sie zuerst ein Projekt.", MsgBoxStyle.Exclamation, "Projektdaten laden")
-            Return False
-        End If
+        If Not hasActiveProject("Projektdaten laden") Then Return False
         Dim dir = projectDirectory()
         Dim files = Directory.GetFiles(dir, "*", SearchOption.AllDirectories)
         Array.Sort(files, StringComparer.CurrentCultureIgnoreCase)
@@ -162,10 +162,7 @@ Public Class wm_Projects
 
     ''' <summary>Asks for a data set's description; OK fills Pdesc and ExtList ("project", "group", "folder" = PDir's folder in the project, created).</summary>
     Public Function showProjectSave(PDir As String, ByRef Pdesc As String, ByRef ExtList As Dictionary(Of String, String)) As Boolean
-        If Not hasActiveProject() Then
-            MsgBox("Es ist kein Projekt aktiv." & vbCrLf & "Bitte wählen oder erstellen Sie zuerst ein Projekt.", MsgBoxStyle.Exclamation, "Projektdaten speichern")
-            Return False
-        End If
+        If Not hasActiveProject("Projektdaten speichern") Then Return False
         Dim group = If(PDir, "").Trim()
         For Each c In Path.GetInvalidFileNameChars().Concat({"\"c, "/"c})
             group = group.Replace(c, "_"c)

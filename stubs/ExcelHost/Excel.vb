@@ -93,12 +93,8 @@ Namespace Microsoft.Office.Interop.Excel
             Dim wb As Workbook = If(m.Groups("wb").Success, Workbooks(m.Groups("wb").Value), Active)
             If wb Is Nothing Then Throw New COMException("Kein Arbeitsblatt aktiv", -2146827284)
             If m.Groups("ws").Success Then Return wb.Worksheets(m.Groups("ws").Value).Range(m.Groups("a").Value)
-            If Not Worksheet.IsAddress(m.Groups("a").Value) Then
-                For Each n As Name In wb.Names
-                    If String.Equals(n.Name, m.Groups("a").Value, StringComparison.OrdinalIgnoreCase) Then Return n.RefersToRange
-                Next
-            End If
-            Return wb.ActiveSheet.Range(m.Groups("a").Value)
+            Dim n As Name = If(Worksheet.IsAddress(m.Groups("a").Value), Nothing, wb.Names.Find(m.Groups("a").Value))
+            Return If(n Is Nothing, wb.ActiveSheet.Range(m.Groups("a").Value), n.RefersToRange)
         End Function
 
         ''' <summary>Runs a macro declared in an open workbook: prints the call and returns the declared value.</summary>
@@ -139,7 +135,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Open(ByVal Filename As String) As Workbook
             Dim full As String = IO.Path.GetFullPath(Filename)
-            Dim wb As Workbook = List.FirstOrDefault(Function(w) String.Equals(w.Name, IO.Path.GetFileName(full), StringComparison.OrdinalIgnoreCase))
+            Dim wb As Workbook = Find(IO.Path.GetFileName(full))
             If wb Is Nothing Then
                 wb = New Workbook(app, full, XDocument.Load(full).Root)
                 List.Add(wb)
@@ -180,11 +176,6 @@ Namespace Microsoft.Office.Interop.Excel
             ActiveSheetObject = Worksheets.List.FirstOrDefault()
         End Sub
 
-        Public ReadOnly Property FullName As String
-            Get
-                Return IO.Path.Combine(Path, Name)
-            End Get
-        End Property
         Public ReadOnly Property Sheets As Sheets
             Get
                 Return Worksheets
@@ -198,11 +189,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Parent As Application
             Get
                 Return app
-            End Get
-        End Property
-        Public ReadOnly Property Windows As Windows
-            Get
-                Return New Windows({Window})
             End Get
         End Property
 
@@ -393,11 +379,16 @@ Namespace Microsoft.Office.Interop.Excel
         Implements IEnumerable
         Friend ReadOnly List As New List(Of T)
 
+        ''' <summary>Nothing when nothing fits.</summary>
+        Friend Function Find(ByVal Index As Object) As T
+            Return If(TypeOf Index Is Integer, List.ElementAtOrDefault(CInt(Index) - 1),
+                      List.FirstOrDefault(Function(x) String.Equals(CStr(CObj(x).Name), CStr(Index), StringComparison.OrdinalIgnoreCase)))
+        End Function
+
         ''' <summary>Throws as Excel does when nothing fits.</summary>
         Default Public ReadOnly Property Item(ByVal Index As Object) As T
             Get
-                Dim found As T = If(TypeOf Index Is Integer, List.ElementAtOrDefault(CInt(Index) - 1),
-                                    List.FirstOrDefault(Function(x) String.Equals(CStr(CObj(x).Name), CStr(Index), StringComparison.OrdinalIgnoreCase)))
+                Dim found As T = Find(Index)
                 If found Is Nothing Then Throw New COMException("Index außerhalb des gültigen Bereichs", -2147352565)
                 Return found
             End Get
@@ -434,12 +425,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(ByVal windows As IEnumerable(Of Window))
             list = windows.ToList()
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return list.GetEnumerator()
