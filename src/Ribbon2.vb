@@ -95,8 +95,8 @@ Public Class Ribbon2
 #Region "Ribbon Callbacks"
 
     ''' <summary>
-    ''' Only a workbook that passes isAlveNoWorkbook changes state, and p_isWM is set nowhere
-    ''' else in this class. Errors, such as a context without a parent, are ignored.
+    ''' Only a workbook that passes isAlveNoWorkbook becomes the current one; any other workbook
+    ''' clears p_isWM. Errors, such as a context without a parent, are ignored.
     ''' </summary>
     Public Sub backstageShow(ByVal contextObject As Object)
         Try
@@ -105,6 +105,8 @@ Public Class Ribbon2
             If isAlveNoWorkbook(wb) Then
                 p_currentWorkbook = wb
                 p_isWM = True
+            Else
+                p_isWM = False
             End If
         Catch ex As Exception
 
@@ -159,7 +161,8 @@ Public Class Ribbon2
             If Me.startsWith(command, "wm_execute", True) Then
                 Me.startsWith(command, ",", True)
                 ' Splits at the first comma, so idt gets "calc.exe" and tag gets "-a" trimmed.
-                ' Without a comma both keep their empty start values.
+                ' Without a comma idt is the whole command and tag stays empty.
+                idt = command
                 spacePos = InStr(command, ",")
                 If spacePos > 0 Then
                     idt = Left(command, spacePos - 1)
@@ -172,6 +175,7 @@ Public Class Ribbon2
             ' comma is parsed but not passed on.
             If Me.startsWith(command, "wm_view", True) Then
                 Me.startsWith(command, ",", True)
+                idt = command
                 spacePos = InStr(command, ",")
                 If spacePos > 0 Then
                     idt = Left(command, spacePos - 1)
@@ -647,7 +651,7 @@ Public Class Ribbon2
     ''' Cached in Globals.ThisAddIn.codeShort, and reset clears it so the macro is asked again.
     ''' The macro gets (True, True) and is not allowed to start the core add-in. If the core is
     ''' not open, runExcelMacro returns Nothing, which compares equal to "" and leaves the
-    ''' default.
+    ''' default; if the macro fails, it returns False, which leaves the default too.
     ''' </summary>
     Public ReadOnly Property codeShort(Optional ByVal codeShortDefault As String = "AT", Optional ByVal reset As Boolean = False) As String
         Get
@@ -663,7 +667,8 @@ Public Class Ribbon2
                     args.Add(True)
                     '' == button erzwungen
                     args.Add(True)
-                    Globals.ThisAddIn.codeShort = runExcelMacro("wm.xlam!codeName", False, args)
+                    Dim code As Object = runExcelMacro("wm.xlam!codeName", False, args)
+                    If Not TypeOf code Is Boolean Then Globals.ThisAddIn.codeShort = code
                     If Globals.ThisAddIn.codeShort = "" Then
                         Globals.ThisAddIn.codeShort = codeShortDefault
                     End If
@@ -1032,7 +1037,7 @@ Public Class Ribbon2
                 End Try
                 Try
 
-                    If ws.visible AndAlso sheet_group = ws_group Then
+                    If ws.visible = Excel.XlSheetVisibility.xlSheetVisible AndAlso sheet_group = ws_group Then
                         For loopCount As Integer = 0 To 1
                             Dim baseObject As Object
                             If loopCount = 0 Then

@@ -12,7 +12,7 @@ Public Class AddInTests
     <name name=""_a_1"" refersTo=""B4""/><name name=""_a_2"" refersTo=""B8""/><name name=""x_1"" refersTo=""B4""/>
   </sheet>
   <sheet name=""Ausgabe"" ws_group=""G1""/>
-  <sheet name=""Versteckt"" ws_group=""G1"" visible=""false""/>
+  <sheet name=""Versteckt"" ws_group=""G1"" visible=""0""/>
   <sheet name=""Andere"" ws_group=""G2""/>
   <name name=""_A_3"" refersTo=""Eingabe!A10""/>
 </workbook>"

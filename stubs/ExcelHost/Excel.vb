@@ -14,6 +14,12 @@ Namespace Microsoft.Office.Interop.Excel
         xlNormal = -4143
     End Enum
 
+    Public Enum XlSheetVisibility
+        xlSheetVisible = -1
+        xlSheetHidden = 0
+        xlSheetVeryHidden = 2
+    End Enum
+
     ''' <summary>A workbook or sheet: the members its VBA gives it (attributes in the file) answer late-bound calls; other names throw MissingMemberException.</summary>
     Public Class DocumentObject
         Inherits DynamicObject
@@ -224,7 +230,7 @@ Namespace Microsoft.Office.Interop.Excel
         Inherits DocumentObject
         Public ReadOnly Property Parent As Workbook
         Public Property Name As String
-        Public Property Visible As Boolean = True
+        Public Property Visible As XlSheetVisibility = XlSheetVisibility.xlSheetVisible
         Public ReadOnly Property Names As New Names
         Friend ReadOnly Cells As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Friend ActiveCell As String = "A1"
@@ -232,7 +238,7 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(ByVal wb As Workbook, ByVal e As XElement)
             Parent = wb
             Name = e.Attribute("name").Value
-            Visible = e.Attribute("visible") Is Nothing OrElse CBool(e.Attribute("visible").Value)
+            If e.Attribute("visible") IsNot Nothing Then Visible = CInt(e.Attribute("visible").Value)
             ReadMembers(e)
             For Each c In e.Elements("cell")
                 Cells(c.Attribute("ref").Value) = c.Value
