@@ -3,7 +3,6 @@ Namespace My.Resources
     <Global.Microsoft.VisualBasic.HideModuleName()>
     Friend Module Resources
         Private resourceMan As Global.System.Resources.ResourceManager
-        Private resourceCulture As Global.System.Globalization.CultureInfo
 
         ''' <summary>The cached ResourceManager of ExcelAddIn1.Resources.</summary>
         Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
@@ -13,20 +12,10 @@ Namespace My.Resources
             End Get
         End Property
 
-        ''' <summary>Culture for lookups through this module; Nothing uses the current UI culture.</summary>
-        Friend Property Culture() As Global.System.Globalization.CultureInfo
-            Get
-                Return resourceCulture
-            End Get
-            Set(ByVal value As Global.System.Globalization.CultureInfo)
-                resourceCulture = value
-            End Set
-        End Property
-
         ''' <summary>32x32 image of the code button when the code has no own image.</summary>
         Friend ReadOnly Property olympics32() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("olympics32", resourceCulture), Global.System.Drawing.Bitmap)
+                Return CType(ResourceManager.GetObject("olympics32"), Global.System.Drawing.Bitmap)
             End Get
         End Property
     End Module
