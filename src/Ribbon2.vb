@@ -149,9 +149,9 @@ Public Class Ribbon2
 
     Public Sub ButtonModules(ByVal control As IRibbonControl)
         Dim command As String
-        Dim idt As String = String.Empty
-        Dim tag As String = String.Empty
-        Dim spacePos As Integer
+        Dim fileName As String = String.Empty
+        Dim arguments As String = String.Empty
+        Dim commaPos As Integer
 
         command = control.Tag
 
@@ -160,35 +160,36 @@ Public Class Ribbon2
         If Me.startsWith(command, "RUN", True) Then
             If Me.startsWith(command, "wm_execute", True) Then
                 Me.startsWith(command, ",", True)
-                ' Splits at the first comma, so idt gets "calc.exe" and tag gets "-a" trimmed.
-                ' Without a comma idt is the whole command and tag stays empty.
-                idt = command
-                spacePos = InStr(command, ",")
-                If spacePos > 0 Then
-                    idt = Left(command, spacePos - 1)
-                    tag = Trim(Mid(command, spacePos + 1))
+                ' Splits at the first comma, so fileName gets "calc.exe" and arguments gets "-a"
+                ' trimmed. Without a comma fileName is the whole command and arguments stays
+                ' empty.
+                fileName = command
+                commaPos = InStr(command, ",")
+                If commaPos > 0 Then
+                    fileName = Left(command, commaPos - 1)
+                    arguments = Trim(Mid(command, commaPos + 1))
 
                 End If
-                WMMain.Basics.shellExecute(idt, tag, Nothing)
+                WMMain.Basics.shellExecute(fileName, arguments, Nothing)
             End If
             ' Tested against command as left by the wm_execute branch. The text after the
             ' comma is parsed but not passed on.
             If Me.startsWith(command, "wm_view", True) Then
                 Me.startsWith(command, ",", True)
-                idt = command
-                spacePos = InStr(command, ",")
-                If spacePos > 0 Then
-                    idt = Left(command, spacePos - 1)
-                    tag = Trim(Mid(command, spacePos + 1))
+                fileName = command
+                commaPos = InStr(command, ",")
+                If commaPos > 0 Then
+                    fileName = Left(command, commaPos - 1)
+                    arguments = Trim(Mid(command, commaPos + 1))
 
                 End If
-                WMMain.Basics.shellExecute(idt, "", Nothing)
+                WMMain.Basics.shellExecute(fileName, "", Nothing)
             End If
         ElseIf Me.startsWith(command, "SHELL", True) Then
         Else
             ' Screen updating is off while the core add-in is checked and the workbook opened,
             ' then switched back on. Errors from either toggle are ignored.
-            Dim aut As New AddInUtilities
+            Dim utilities As New AddInUtilities
             Dim xlApp As Object = Nothing
             Try
                 xlApp = Globals.ThisAddIn.Application
@@ -199,7 +200,7 @@ Public Class Ribbon2
 
             ' Makes the core add-in available before the workbook opens.
             Call CheckOpenWMAddin()
-            aut.openWorkbook(command)
+            utilities.openWorkbook(command)
             Try
                 xlApp.ScreenUpdating = True
             Catch ex As Exception
@@ -258,9 +259,8 @@ Public Class Ribbon2
     ''' </summary>
     Private Function startsWith(ByRef myString As String, ByVal doesContainList As List(Of String), Optional truncateMyString As Boolean = True, Optional caseSensitive As Boolean = False) As Boolean
         For Each doesContain In doesContainList
-            Dim b As Boolean = Me.startsWith(myString, doesContain, truncateMyString, caseSensitive)
-            If b Then
-                Return b
+            If Me.startsWith(myString, doesContain, truncateMyString, caseSensitive) Then
+                Return True
             End If
         Next
         Return False
@@ -475,30 +475,30 @@ Public Class Ribbon2
         ' The tag is "procedure" or "procedure(arguments)", e.g. "menuAction(<home>)". Only
         ' the first "(" and the first ")" are used, so a ")" inside the arguments cuts them
         ' short.
-        Dim mProcedureName As String = String.Empty
+        Dim procedureName As String = String.Empty
         Dim argList As New List(Of Object)
         Try
-            Dim PPos As Integer
-            Dim PPos2 As Integer
+            Dim openPos As Integer
+            Dim closePos As Integer
             Dim arg As String
-            PPos = InStr(control.Tag, "(")
-            PPos2 = InStr(control.Tag, ")")
-            If PPos > 0 And PPos2 > 0 Then
+            openPos = InStr(control.Tag, "(")
+            closePos = InStr(control.Tag, ")")
+            If openPos > 0 And closePos > 0 Then
 
-                mProcedureName = Left(control.Tag, PPos - 1)
-                arg = Mid(control.Tag, PPos + 1, PPos2 - PPos - 1)
+                procedureName = Left(control.Tag, openPos - 1)
+                arg = Mid(control.Tag, openPos + 1, closePos - openPos - 1)
                 argList = argSplit(arg)
             Else
-                mProcedureName = control.Tag
+                procedureName = control.Tag
             End If
 
             Dim ActionTaken As Boolean = False
             'Sondeverfahren: Standardmenüvorgaben und weitere ini Dateien wiederherstellen
-            If argList.Count > 0 AndAlso mProcedureName = "menuAction" Then
+            If argList.Count > 0 AndAlso procedureName = "menuAction" Then
                 Select Case argList.Item(0)
                     Case "<home>" 'Defaultvorgaben wiederherstellen -> Kopie von "BenHome" Arbeitsmappe laden
                         Try
-                            Dim aut As New AddInUtilities
+                            Dim utilities As New AddInUtilities
                             ' The start workbook depends on the late-bound appId of the active
                             ' workbook. Without one, the default "bEN" falls through to
                             ' ben_start.xlsm.
@@ -510,11 +510,11 @@ Public Class Ribbon2
 
                             Select Case strAppId
                                 Case ".benbsp", ".benbbs"
-                                    aut.openWorkbook("ben_bsp.xlsm")
+                                    utilities.openWorkbook("ben_bsp.xlsm")
                                 Case ".benklh"
-                                    aut.openWorkbook("tornerex_start.xlsm")
+                                    utilities.openWorkbook("tornerex_start.xlsm")
                                 Case Else
-                                    aut.openWorkbook("ben_start.xlsm")
+                                    utilities.openWorkbook("ben_start.xlsm")
                             End Select
 
                             ActionTaken = True
@@ -523,7 +523,7 @@ Public Class Ribbon2
                         End Try
                         ' If opening fails, the same arguments go to wm.xlam!menuactionrun
                         ' instead.
-                        If Not ActionTaken Then mProcedureName = "wm.xlam!menuactionrun"
+                        If Not ActionTaken Then procedureName = "wm.xlam!menuactionrun"
                     Case "<wbhome>"
                         Try
                             Globals.ThisAddIn.Application.ActiveWorkbook.Worksheets(1).activate
@@ -535,7 +535,7 @@ Public Class Ribbon2
             If ActionTaken = False Then
                 ' control.Id names the calling control in runExcelMacro's error message. Any
                 ' other error here is dropped silently.
-                runExcelMacro(mProcedureName, True, argList, control.Id)
+                runExcelMacro(procedureName, True, argList, control.Id)
             End If
         Catch ex As Exception
         End Try
@@ -552,38 +552,37 @@ Public Class Ribbon2
         ' item, so empty items vanish and later items move up, e.g. "a,,b" gives two items.
         ' The result is a flat list.
         Dim args As New List(Of Object)
-        Dim mds As MatchCollection = Regex.Matches(argStr, "(""[^""]*""|[^,])+")
-        Dim ma As Match
-        Dim lars As New List(Of String)
-        lars.Clear()
-        For Each ma In mds
-            lars.Add(ma.Value)
+        Dim itemMatches As MatchCollection = Regex.Matches(argStr, "(""[^""]*""|[^,])+")
+        Dim itemMatch As Match
+        Dim items As New List(Of String)
+        For Each itemMatch In itemMatches
+            items.Add(itemMatch.Value)
         Next
 
-        For Each lar As String In lars
+        For Each item As String In items
             ' Surrounding quotes are removed before the numeric test, so a quoted 5 still
             ' becomes a number.
-            If Left(lar, 1) = """" And Right(lar, 1) = """" Then
-                lar = Mid(lar, 2, Len(lar) - 2)
+            If Left(item, 1) = """" And Right(item, 1) = """" Then
+                item = Mid(item, 2, Len(item) - 2)
             End If
 
             ' IsNumeric uses the current culture while Parse uses the invariant one. Text that
             ' IsNumeric accepts but Parse rejects stays a string, e.g. "1e3" is not an Int32.
             ' Items with a dot become Single (1.5) and the rest Int32. Spaces inside an item
             ' are kept, so " 3" parses to 3 but " x" stays " x".
-            If IsNumeric(lar) Then
+            If IsNumeric(item) Then
                 Try
-                    If InStr(lar, ".") = 0 Then
-                        args.Add(Int32.Parse(lar, System.Globalization.CultureInfo.InvariantCulture.NumberFormat))
+                    If InStr(item, ".") = 0 Then
+                        args.Add(Int32.Parse(item, System.Globalization.CultureInfo.InvariantCulture.NumberFormat))
                     Else
-                        args.Add(Single.Parse(lar, System.Globalization.CultureInfo.InvariantCulture.NumberFormat))
+                        args.Add(Single.Parse(item, System.Globalization.CultureInfo.InvariantCulture.NumberFormat))
                     End If
                     Continue For
                 Catch ex As Exception
 
                 End Try
             End If
-            args.Add(lar)
+            args.Add(item)
         Next
         Return args
 
@@ -658,11 +657,9 @@ Public Class Ribbon2
             If reset Then
                 Globals.ThisAddIn.codeShort = Nothing
             End If
-            Dim xlApp As Excel.Application
             If Globals.ThisAddIn.codeShort Is Nothing Then
                 Globals.ThisAddIn.codeShort = codeShortDefault
                 Try
-                    xlApp = Globals.ThisAddIn.Application
                     Dim args As New List(Of Object)
                     args.Add(True)
                     '' == button erzwungen
@@ -847,7 +844,7 @@ Public Class Ribbon2
         If UCase(Left(mlText, 3)) <> "ML:" Then
             Return mlText
         Else
-            Dim pos As String
+            Dim pos As Integer
             Dim result As String
             Dim restString As String = Mid(mlText, 4)
 
@@ -886,10 +883,10 @@ Public Class Ribbon2
 
             If posStart > 0 And posend > posStart Then
                 Dim pos As Integer
-                Dim Posen() As String
+                Dim tabParts() As String
                 Dim strIconSourcePath As String
-                Posen = Split(Left(rline, posStart), vbTab) 'Leerzeichen ersetzen durch Tab!!
-                level = UBound(Posen) - LBound(Posen) 'level = 0 if no tab (1 if 1 tab)
+                tabParts = Split(Left(rline, posStart), vbTab) 'Leerzeichen ersetzen durch Tab!!
+                level = UBound(tabParts) - LBound(tabParts) 'level = 0 if no tab (1 if 1 tab)
                 If level = -1 Then level = 0 'tolerant für fälle wo zB. der lvl mit leerzeichen
 
                 Caption = Mid(rline, posStart + 1, posend - posStart - 1)
@@ -947,18 +944,18 @@ Public Class Ribbon2
 
     Private Function XMLMenuStartTag() As String
         ' Dynamic menu content is a <menu> element in the customUI namespace: 2006 for version
-        ' 12 and 2009 otherwise, including when the version cannot be read (opVal 0). Version
+        ' 12 and 2009 otherwise, including when the version cannot be read (xlVersion 0). Version
         ' 11 gets no start tag.
-        Dim opVal As Long = 0
+        Dim xlVersion As Long = 0
         Dim rString As String = String.Empty
         Try
             'Version abhängig machen
-            opVal = Val(Globals.ThisAddIn.Application.Version)
+            xlVersion = Val(Globals.ThisAddIn.Application.Version)
         Catch ex As Exception
 
         End Try
 
-        Select Case opVal
+        Select Case xlVersion
             Case 11
                 rString = rString & ""
             Case 12
