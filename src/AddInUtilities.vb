@@ -106,9 +106,9 @@ Public Class AddInUtilities
 
         Dim doingRefreshProjects As Boolean = False
         Dim active_filePth As String = String.Empty
-        Dim active_Dir As String = String.Empty
+        Dim addIn_Dir As String = String.Empty
         Dim xlsm_dir As String = String.Empty
-        Dim recalcRequired As Boolean = False
+        Dim isAddIn As Boolean = False
         Dim excel_file_dir As String = String.Empty
         Dim excel_file_name As String = String.Empty
         Dim excel_file_ext As String = String.Empty
@@ -135,7 +135,7 @@ Public Class AddInUtilities
         ' trailing * still matches .xla and .xlam. Add-ins are never prompted for, never close
         ' other workbooks and never rearrange windows.
         If LCase(excel_file_ext) Like ".xla*" Then
-            recalcRequired = True
+            isAddIn = True
         End If
 
         ' Search order: the given folder, the installation folder, the active workbook's folder,
@@ -158,8 +158,8 @@ Public Class AddInUtilities
         End Try
 
 
-        active_Dir = My.Application.Info.DirectoryPath
-        excelDir.Add(active_Dir)
+        addIn_Dir = My.Application.Info.DirectoryPath
+        excelDir.Add(addIn_Dir)
         excelDir.Add(System.IO.Directory.GetCurrentDirectory)
 
 
@@ -171,7 +171,7 @@ Public Class AddInUtilities
             ' folder search.
             wb = excelApplication.Workbooks(excel_file_name)
 
-            If recalcRequired Then
+            If isAddIn Then
                 Exit Sub
             End If
 
@@ -216,7 +216,7 @@ Public Class AddInUtilities
         Dim workbookfound As Boolean = False
         ' This is set True once a workbook has opened. The error below appears only when the file
         ' was found but every open attempt failed.
-        Dim workbookNotOpened As Boolean = False
+        Dim workbookOpened As Boolean = False
         Dim workbookOpenException As Exception = New Exception
 
         workbookfound = False
@@ -228,7 +228,7 @@ Public Class AddInUtilities
             If System.IO.File.Exists(curDirectory & System.IO.Path.DirectorySeparatorChar & excel_file_name) Then
                 Try
                     workbookfound = True
-                    If Not recalcRequired Then
+                    If Not isAddIn Then
                         ' This closes every matching workbook before the new one opens. It does so
                         ' without saving.
                         Call closeAllAlveNoWorkbooks()
@@ -242,15 +242,15 @@ Public Class AddInUtilities
                         Catch exps As Exception
                         End Try
                     End If
-                    If Not recalcRequired Then
+                    If Not isAddIn Then
                         arrangeWindows()
                     End If
-                    workbookNotOpened = True
+                    workbookOpened = True
                     Exit For
 
                 Catch e As Exception
-                    workbookNotOpened = workbookNotOpened Or
-                                        doingRefreshProjects
+                    workbookOpened = workbookOpened Or
+                                     doingRefreshProjects
                     workbookOpenException = e
                     Continue For
                 End Try
@@ -271,7 +271,7 @@ Public Class AddInUtilities
                    "Suchpfade: " &
                    Join(excelDir.ToArray, System.IO.Path.PathSeparator))
 
-        ElseIf Not workbookNotOpened Then
+        ElseIf Not workbookOpened Then
             MsgBox("Fehler beim öffnen von " & vbCrLf & excel_file_name &
                    vbCrLf &
                    vbCrLf &
@@ -304,7 +304,7 @@ Public Class AddInUtilities
         Dim wind As Microsoft.Office.Interop.Excel.Window
         Dim iwnd As Integer = 0
         Dim winWidth As Double
-        Dim winHeigth As Double
+        Dim winHeight As Double
         Dim winList As List(Of Microsoft.Office.Interop.Excel.Window) = New List(Of Microsoft.Office.Interop.Excel.Window)
 
         excelApplication = Globals.ThisAddIn.Application
@@ -330,12 +330,12 @@ Public Class AddInUtilities
             dpi = CInt((g.DpiX + g.DpiY) / 2)
             If dpi = 0 Then dpi = 96
             winWidth = thisScreen.WorkingArea.Width * 72 / dpi
-            winHeigth = thisScreen.WorkingArea.Height * 72 / dpi
+            winHeight = thisScreen.WorkingArea.Height * 72 / dpi
             g.Dispose()
             f.Dispose()
         Else
             winWidth = excelApplication.UsableWidth
-            winHeigth = excelApplication.UsableHeight
+            winHeight = excelApplication.UsableHeight
         End If
         Try
             ' A single window is maximized. Zero windows leave the loop empty.
@@ -349,7 +349,7 @@ Public Class AddInUtilities
                     ' the top. At 1440 pt, windows 0 and 2 get Left 0 and window 1 gets Left 720.
                     winList(iwnd).Left = (iwnd Mod 2) * (winWidth / 2)
                     winList(iwnd).Width = winWidth / 2
-                    winList(iwnd).Height = winHeigth
+                    winList(iwnd).Height = winHeight
                 Next
             End If
         Catch ex As Exception
