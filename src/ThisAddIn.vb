@@ -249,14 +249,9 @@ Public NotInheritable Class ThisAddIn
     End Function
 
     Private Function IsOfficex64() As Boolean
-        Dim _IsOfficex64 As Boolean = False
-
         Dim sProductCode As String = Application.ProductCode
         ' Determine if 64 bit excel (Microsoft.Office.Interop.Excel.Application.ProductCode Property)
-        If String.Equals("1", sProductCode.Substring(20, 1), StringComparison.InvariantCulture) Then
-            _IsOfficex64 = True
-        End If
-        Return _IsOfficex64
+        Return String.Equals("1", sProductCode.Substring(20, 1), StringComparison.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -293,7 +288,7 @@ Public NotInheritable Class ThisAddIn
                 If IsNothing(Wb) Then
                     isWMWB = False
                 Else
-                    isWMWB = (isAlveNoWorkbook(Wb))
+                    isWMWB = isAlveNoWorkbook(Wb)
                 End If
             Catch ex As Exception
                 MsgBox(ex.ToString, MsgBoxStyle.OkOnly, Title:="Error in Workbook activation (A)")
@@ -335,7 +330,7 @@ Public NotInheritable Class ThisAddIn
     Private Sub Application_WorkbookBeforeClose(ByVal Wb As Microsoft.Office.Interop.Excel.Workbook, ByRef Cancel As Boolean) Handles Application.WorkbookBeforeClose
         Dim isWMWB As Boolean = False
         Try
-            isWMWB = (isAlveNoWorkbook(Wb))
+            isWMWB = isAlveNoWorkbook(Wb)
         Catch ex As Exception
 
         End Try
