@@ -20,7 +20,7 @@ Public Class AddInTests
     Private Const Core As String = "<workbook><sheet name=""x""/><macro name=""codeName"" returns=""XY""/><macro name=""showSettings""/><macro name=""pdfJoin"" fails=""PDF kaputt""/></workbook>"
 
     <Fact>
-    Public Sub J1_J5_StartAddsRefreshAndRestoresMinimizedRibbon()
+    Public Sub StartAddsRefreshAndRestoresMinimizedRibbon()
         Dim out = host.Run("ribbon" & vbLf & "wait 1500" & vbLf & "ribbon" & vbLf & "cellmenu" & vbLf & "cellclick Refresh" & vbLf & "menu Ctx_Load", "--minimized")
         Assert.Contains("add-in ThisAddIn loaded", out)
         Assert.True(out.IndexOf("ribbon minimized: True") < out.IndexOf("SendKeys ^{F1}"))
@@ -32,7 +32,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J2_RibbonXmlFollowsExcelVersion()
+    Public Sub RibbonXmlFollowsExcelVersion()
         Dim asm = Reflection.Assembly.LoadFrom(Path.Combine(HostRun.BinDir, "ExcelAddIn1.dll"))
         For Each v In {"16.0:2013", "15.0:2013", "14.0:2010", "12.0:2007", "11.0:", "13.0:"}
             Dim p = v.Split(":"c)
@@ -50,7 +50,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J3_J4_ActivationAndCloseTellWorkbooksOfThisProgram()
+    Public Sub ActivationAndCloseTellWorkbooksOfThisProgram()
         Dim out = host.Run("open " & host.Book("calc.xlsm", Calc) & vbLf & "write A1 neu" & vbLf & "open " & host.Book("plain.xlsx", Plain) & vbLf &
                            "write A1 neu" & vbLf & "close calc.xlsm" & vbLf & "close plain.xlsx")
         Dim calcPart = out.Substring(out.IndexOf("opened calc.xlsm"), out.IndexOf("opened plain.xlsx") - out.IndexOf("opened calc.xlsm"))
@@ -63,7 +63,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J8_SectionMenuListsGroupSheetsAndJumps()
+    Public Sub SectionMenuListsGroupSheetsAndJumps()
         Dim out = host.Run("open " & host.Book("calc.xlsm", Calc) & vbLf & "menu Prj_Sections" & vbLf & "click subButton_WS_1_01" & vbLf &
                            "click subButton_WS_2_00" & vbLf & "close calc.xlsm" & vbLf & "click subButton_WS_1_00" & vbLf & "click subButton_WS_2_00" & vbLf &
                            "open " & host.Book("plain.xlsx", Plain) & vbLf & "menu Prj_Sections")
@@ -82,7 +82,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J9_MenuActionsAndMacroDispatch()
+    Public Sub MenuActionsAndMacroDispatch()
         host.Book("ben_bsp.xlsm", "<workbook appId="".benbsp""><sheet name=""Start""/></workbook>")
         Dim out = host.Run("open " & host.Book("calc.xlsm", Calc) & vbLf & "sheet Ausgabe" & vbLf & "click Nav_WbHome" & vbLf & "click Nav_Home" & vbLf &
                            "click Prj_PDFJoin" & vbLf & "open " & host.Book("wm.xlam", Core) & vbLf & "click Prj_PDFJoin")
@@ -94,19 +94,19 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J9_ArgumentsAreSplitIntoTypedValues()
+    Public Sub ArgumentsAreSplitIntoTypedValues()
         Dim args = New ExcelAddIn1.Ribbon2().argSplit("""a,b"",3,,1.5, x,""7""")
         Assert.Equal(New Object() {"a,b", 3, 1.5F, " x", 7}, args.ToArray())
     End Sub
 
     <Fact>
-    Public Sub J9_MacroOfTheOtherCoreFileRunsThere()
+    Public Sub MacroOfTheOtherCoreFileRunsThere()
         Dim out = host.Run("open " & host.Book("wm.xla", Core) & vbLf & "click Ext_CodeButton")
         Assert.Contains("RUN wm.xla!showsettings()", out)
     End Sub
 
     <Fact>
-    Public Sub J10_CodeButtonShowsTheCoreCode()
+    Public Sub CodeButtonShowsTheCoreCode()
         Dim out = host.Run("ribbon" & vbLf & "open " & host.Book("wm.xlam", Core) & vbLf & "ribbon" & vbLf & "click Ext_CodeButton")
         Assert.Contains("button Ext_CodeButton label=""AT"" visible=True enabled=True image=True", out)
         Assert.Contains("RUN wm.xlam!codeName(True, True)" & vbLf & "button Ext_CodeButton label=""XY""", out)
@@ -114,7 +114,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J21_BackstageOfAProgramWorkbookMovesPrinting()
+    Public Sub BackstageOfAProgramWorkbookMovesPrinting()
         Dim out = host.Run("open " & host.Book("plain.xlsx", Plain) & vbLf & "backstage" & vbLf & "ribbon" & vbLf &
                            "open " & host.Book("calc.xlsm", Calc) & vbLf & "backstage" & vbLf & "ribbon" & vbLf & "click Prj_Print")
         Dim parts = out.Split({"> ribbon"}, StringSplitOptions.None)
@@ -127,7 +127,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J22_PdfJoinShowsOnlyWithThePdfComponent()
+    Public Sub PdfJoinShowsOnlyWithThePdfComponent()
         Assert.Contains("button Prj_PDFJoin label=""PDF zusammenführen"" visible=False", host.Run("ribbon"))
         ' An installation of its own with the PDF component: a class with its ProgId in an assembly beside the program.
         host.OwnInstallation()
@@ -142,7 +142,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub J23_AutomationObjectChangesRibbonAndSheet()
+    Public Sub AutomationObjectChangesRibbonAndSheet()
         Dim out = host.Run("open " & host.Book("plain.xlsx", Plain) & vbLf & "call ImportData" & vbLf & "cell A1" & vbLf & "call buttonLabel Hallo" & vbLf &
                            "call buttonLabel" & vbLf & "call tabVisible False" & vbLf & "ribbon" & vbLf & "call changeRibbon" & vbLf & "call CodeButtonSet QQ" & vbLf & "workbooks")
         Assert.Matches("A1 = Written at \d\d:\d\d:\d\d", out)

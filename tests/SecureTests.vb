@@ -5,7 +5,7 @@ Public Class SecureTests
     Private ReadOnly host As New HostRun
 
     <Fact>
-    Public Sub J1_J20_VersionCheckFindsANewerVersionAndShowsTheDownload()
+    Public Sub VersionCheckFindsANewerVersionAndShowsTheDownload()
         Dim server = host.StartServer("1.2.0")
         Dim out = host.Run("ribbon" & vbLf & "click Ext_VcheckBtn")
         Dim log = HostRun.StopServer(server)
@@ -16,7 +16,7 @@ Public Class SecureTests
     End Sub
 
     <Fact>
-    Public Sub J20_CurrentVersionChecksAgainWithoutTheKeptAnswer()
+    Public Sub CurrentVersionChecksAgainWithoutTheKeptAnswer()
         ' 1.0 is 1.0.0 by version parts.
         Dim server = host.StartServer("1.0")
         Dim out = host.Run("ribbon" & vbLf & "click Ext_VcheckBtn")
@@ -29,13 +29,13 @@ Public Class SecureTests
     End Sub
 
     <Fact>
-    Public Sub J20_NoServerFindsNoNewerVersion()
+    Public Sub NoServerFindsNoNewerVersion()
         host.Server = "http://127.0.0.1:9/"
         Assert.Contains("button Ext_VcheckBtn label=""Version 1.0.0 aktuell""", host.Run("ribbon"))
     End Sub
 
     <Fact>
-    Public Sub J19_RegistrationIsRefusedByTheLicenceServer()
+    Public Sub RegistrationIsRefusedByTheLicenceServer()
         Dim server = host.StartServer("1.0.0")
         Dim out = host.Run("click Ext_Reg" & vbLf & "open " & host.Book("calc.xlsm", "<workbook appId="".benbsp""><sheet name=""S""/></workbook>") & vbLf &
                            "answer Registrieren txtHolder=Max Muster;txtKey=" & vbLf & "answer OK" & vbLf & "answer Registrieren txtKey=K-123" & vbLf & "click Ext_Reg")

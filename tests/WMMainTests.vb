@@ -20,7 +20,7 @@ Public Class WMMainTests
     End Property
 
     <Fact>
-    Public Sub J6_J11_ModuleMenuStartsProgramsAndOpensWorkbooks()
+    Public Sub ModuleMenuStartsProgramsAndOpensWorkbooks()
         host.Fake("notepad.exe")
         host.Fake("WMRun.exe")
         host.Book("wm.xlam", Core)
@@ -38,7 +38,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J7_OpenWorkbookSearchesPromptsAndArranges()
+    Public Sub OpenWorkbookSearchesPromptsAndArranges()
         Directory.CreateDirectory(Path.Combine(host.Home, "sub"))
         host.Book("calc.xlsm", Calc)
         host.Book("sub/other.xlsm", "<workbook appId="".ben""><sheet name=""S""/></workbook>")
@@ -67,7 +67,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J7_StartWorkbooksSkipThePrompt()
+    Public Sub StartWorkbooksSkipThePrompt()
         host.Book("ben_start.xlsm", "<workbook appId="".ben""><sheet name=""S""/></workbook>")
         Dim out = host.Run("call openWorkbook ben_start.xlsm" & vbLf & "call openWorkbook ben_start.xlsm")
         Assert.DoesNotContain("bereits geöffnet", out)
@@ -75,7 +75,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J18_MaterialDataIsShownOrMissing()
+    Public Sub MaterialDataIsShownOrMissing()
         Assert.Contains("grdMaterials: Stahl S235 | 7850 | 210000 | 50 | 12", host.Run("click Ext_MatDB"))
         host.OwnInstallation()
         File.Delete(Path.Combine(host.AppDir, "wm-material.csv"))
@@ -83,7 +83,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J12_J15_J23_ProjectDropDownPicksTheActiveProject()
+    Public Sub ProjectDropDownPicksTheActiveProject()
         Directory.CreateDirectory(Path.Combine(Projects, "Beta"))
         Directory.CreateDirectory(Path.Combine(Projects, "alpha"))
         Dim out = host.Run("open " & host.Book("wm.xlam", Core) & vbLf & "ribbon" & vbLf & "pick Prj_PrjDrop 1" & vbLf & "cellmenu" & vbLf & "click Prj_Browse" & vbLf & "call projectNames")
@@ -98,7 +98,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J13_NewProjectIsCreatedOrRefused()
+    Public Sub NewProjectIsCreatedOrRefused()
         Directory.CreateDirectory(Path.Combine(Projects, "Alt"))
         Dim out = host.Run("answer OK txtName=" & vbLf & "answer OK" & vbLf & "answer OK txtName=alt" & vbLf & "answer OK" & vbLf & "answer OK txtName=Neu" & vbLf & "click Prj_New" & vbLf & "ribbon")
         Assert.Contains("MsgBox [Neues Projekt] Bitte geben Sie einen Projektnamen ein.", out)
@@ -109,7 +109,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J14_SettingsChangeTheProjectsFolder()
+    Public Sub SettingsChangeTheProjectsFolder()
         Dim other = Path.Combine(host.Home, "andere")
         Directory.CreateDirectory(Path.Combine(other, "X"))
         Dim out = host.Run("answer OK txtFolder=" & other & vbLf & "click Prj_Settings" & vbLf & "ribbon")
@@ -118,7 +118,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J16_LoadHandsTheChosenDataSetToTheCore()
+    Public Sub LoadHandsTheChosenDataSetToTheCore()
         Directory.CreateDirectory(Path.Combine(Projects, "P", "sub"))
         File.WriteAllText(Path.Combine(Projects, "P", "a.dat"), "")
         File.WriteAllText(Path.Combine(Projects, "P", "sub", "b.dat"), "")
@@ -137,7 +137,7 @@ Public Class WMMainTests
     End Sub
 
     <Fact>
-    Public Sub J17_SaveHandsDescriptionAndValuesToTheCore()
+    Public Sub SaveHandsDescriptionAndValuesToTheCore()
         Directory.CreateDirectory(Path.Combine(Projects, "P"))
         Dim out = host.Run("call projectIndex 0" & vbLf & "open " & host.Book("plain.xlsx", Plain) & vbLf & "click Prj_Save" & vbLf &
                            "open " & host.Book("calc.xlsm", Calc) & vbLf & "answer OK txtDescription=" & vbLf & "answer OK" & vbLf & "answer OK txtDescription=Erster" & vbLf & "click Prj_Save" & vbLf &
