@@ -291,7 +291,7 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Column = column
         End Sub
 
-        Private ReadOnly Property Key As String
+        Private ReadOnly Property ColumnLetters As String
             Get
                 Dim letters As String = ""
                 Dim c As Integer = Column
@@ -299,7 +299,13 @@ Namespace Microsoft.Office.Interop.Excel
                     letters = ChrW(65 + (c - 1) Mod 26) & letters
                     c = (c - 1) \ 26
                 Loop
-                Return letters & Row
+                Return letters
+            End Get
+        End Property
+
+        Private ReadOnly Property Key As String
+            Get
+                Return ColumnLetters & Row
             End Get
         End Property
 
@@ -332,8 +338,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Address(Optional ByVal RowAbsolute As Object = True, Optional ByVal ColumnAbsolute As Object = True,
                                 Optional ByVal ReferenceStyle As Object = Nothing, Optional ByVal External As Object = False) As String
-            Dim m = Regex.Match(Key, "^([A-Z]+)([0-9]+)$")
-            Dim a As String = If(CBool(If(ColumnAbsolute, True)), "$", "") & m.Groups(1).Value & If(CBool(If(RowAbsolute, True)), "$", "") & m.Groups(2).Value
+            Dim a As String = If(CBool(If(ColumnAbsolute, True)), "$", "") & ColumnLetters & If(CBool(If(RowAbsolute, True)), "$", "") & Row
             If CBool(If(External, False)) Then a = String.Format("[{0}]{1}!{2}", Parent.Parent.Name, Parent.Name, a)
             Return a
         End Function
